@@ -77,6 +77,7 @@ Public Module DatabaseFactory
         ' by ID, so those rows must already exist.
         InsertDefaultValues(db)
         InsertCountryDependantData(db, dbInfo.Country)
+        ConfigurationSetup(db, dbInfo)
 
         If Dictionary.Culture.TwoLetterISOLanguageName <> oldCulture.TwoLetterISOLanguageName Then
             Dictionary.Culture = oldCulture
@@ -244,9 +245,7 @@ Public Module DatabaseFactory
         sql = "INSERT INTO [currencies] ([Currency], [Description], [ExchangeRate], [Deleted]) " & _
           "VALUES (?, ?, ?, 0)"
         For Each literator In currencies.Tables("Currencies").Rows
-            ' CInt rounds the exchange rate to the nearest integer, with halves going to the
-            ' even number: 2.5 becomes 2 and 3.5 becomes 4.
-            db.ExecuteNonQuery(sql, CStr(literator.Item("Currency")), CStr(literator.Item("Description")), CInt(literator.Item("ExchangeRate")))
+            db.ExecuteNonQuery(sql, CStr(literator.Item("Currency")), CStr(literator.Item("Description")), CDbl(literator.Item("ExchangeRate")))
         Next
 
         sql = "INSERT INTO [vatgroups] ([Code], [Name], [VATValue]) " & _
@@ -341,6 +340,104 @@ Public Module DatabaseFactory
         Return resource
     End Function
 End Module
+#End Region
+
+#Region "Database"
+''' <summary>
+''' One connection to an MS Access file, a MySQL or an SQL Server database, opened in the
+''' constructor and kept, so a script's USE holds for the statements after it.
+''' </summary>
+Public Class Database
+    Public Enum DatabaseTypes
+        MSAccess
+        MySql
+        MSSqlServer
+    End Enum
+
+    Private m_connection As IDbConnection
+    Private m_databaseType As DatabaseTypes
+
+    Public Sub New(ByVal path As String)
+        Open(New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & path), DatabaseTypes.MSAccess)
+    End Sub
+
+    Public Sub New(ByVal server As String, ByVal user As String, ByVal password As String, _
+                   ByVal databaseName As String, ByVal type As DatabaseTypes, ByVal timeout As Integer)
+        Dim connectionString As String = String.Format("Server={0};User ID={1};Password={2};Database={3};Connect Timeout={4}", _
+                                                       server, user, password, databaseName, timeout)
+        If type = DatabaseTypes.MySql Then
+            Open(New MySqlConnection(connectionString), type)
+        Else
+            Open(New SqlClient.SqlConnection(connectionString), type)
+        End If
+    End Sub
+
+    Private Sub Open(ByVal connection As IDbConnection, ByVal type As DatabaseTypes)
+        m_connection = connection
+        m_databaseType = type
+        Try
+            m_connection.Open()
+        Catch ex As Exception
+            Throw New DatabaseConnectionException(ex.Message)
+        End Try
+    End Sub
+
+    Public ReadOnly Property DatabaseType() As DatabaseTypes
+        Get
+            Return m_databaseType
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs a statement whose values stand for its positional ? markers, in order.
+    ''' </summary>
+    Public Function ExecuteNonQuery(ByVal sql As String, ByVal ParamArray values() As Object) As Integer
+        Return CreateCommand(sql, values).ExecuteNonQuery()
+    End Function
+
+    ''' <summary>
+    ''' Runs a statement as written, with no parameters.
+    ''' </summary>
+    Public Function ExecuteNonQuerySpecial(ByVal sql As String) As Integer
+        Return CreateCommand(sql).ExecuteNonQuery()
+    End Function
+
+    Public Function ExecuteScalar(ByVal sql As String) As Object
+        Return CreateCommand(sql).ExecuteScalar()
+    End Function
+
+    ''' <summary>
+    ''' Returns the value made safe to stand inside a quoted SQL literal, quoted when addQuotes
+    ''' is set. A semicolon becomes "{execute}", so scripts split on ";" keep it.
+    ''' </summary>
+    Public Function ParseInputParameter(ByVal value As Object, ByVal addQuotes As Boolean) As String
+        Dim result As String = CStr(value).Replace("'", "''").Replace(";", "{execute}")
+        If m_databaseType = DatabaseTypes.MySql Then result = result.Replace("\", "\\")
+        If addQuotes Then result = "'" & result & "'"
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' [Name] is written as `Name` for MySQL, and ? as @p0, @p1... for SQL Server.
+    ''' </summary>
+    Private Function CreateCommand(ByVal sql As String, ByVal ParamArray values() As Object) As IDbCommand
+        Dim command As IDbCommand = m_connection.CreateCommand()
+        Dim index As Integer = 0
+        If m_databaseType = DatabaseTypes.MySql Then
+            sql = Regex.Replace(sql, "\[(\w+)\]", "`$1`")
+        ElseIf m_databaseType = DatabaseTypes.MSSqlServer Then
+            sql = Regex.Replace(sql, "\?", Function(m) "@p" & Threading.Interlocked.Increment(index) - 1)
+        End If
+        command.CommandText = sql
+        For i As Integer = 0 To values.Length - 1
+            Dim parameter As IDbDataParameter = command.CreateParameter()
+            parameter.ParameterName = "@p" & i
+            parameter.Value = values(i)
+            command.Parameters.Add(parameter)
+        Next
+        Return command
+    End Function
+End Class
 #End Region
 
 #Region "Additional exceptions"

@@ -1,0 +1,4 @@
+USE [{0}];
+CREATE NONCLUSTERED INDEX [IX_Goods_Name] ON [Goods] ([Name]) WITH FILLFACTOR = 90;
+CREATE NONCLUSTERED INDEX [IX_Store_GoodID] ON [Store] ([ObjectID], [GoodID]) WITH FILLFACTOR = 90;
+CREATE NONCLUSTERED INDEX [IX_Currencies_Currency] ON [Currencies] ([Currency]) WITH FILLFACTOR = 90;

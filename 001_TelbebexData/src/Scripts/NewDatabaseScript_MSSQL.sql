@@ -1,0 +1,13 @@
+CREATE DATABASE [{0}] COLLATE {1};
+USE [{0}];
+CREATE TABLE [System] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Version] nvarchar(20) NULL);
+CREATE TABLE [GoodsGroups] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] nvarchar(255) NULL);
+CREATE TABLE [Goods] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] nvarchar(255) NULL, [Measure1] nvarchar(50) NULL, [GroupID] int NULL);
+CREATE TABLE [Objects] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] nvarchar(255) NULL, [Name2] nvarchar(255) NULL);
+CREATE TABLE [Partners] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Company] nvarchar(255) NULL);
+CREATE TABLE [Users] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] nvarchar(255) NULL);
+CREATE TABLE [Store] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [ObjectID] int NULL, [GoodID] int NULL, [Qtty] float NULL);
+CREATE TABLE [PaymentTypes] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Name] nvarchar(255) NULL, [PaymentMethod] int NULL);
+CREATE TABLE [Currencies] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Currency] nvarchar(10) NULL, [Description] nvarchar(255) NULL, [ExchangeRate] float NULL, [Deleted] int NULL);
+CREATE TABLE [VATGroups] ([ID] int IDENTITY(1,1) NOT NULL PRIMARY KEY, [Code] nvarchar(10) NULL, [Name] nvarchar(255) NULL, [VATValue] float NULL);
+CREATE TABLE [OperationType] ([ID] int NOT NULL PRIMARY KEY, [EN] nvarchar(255) NULL);

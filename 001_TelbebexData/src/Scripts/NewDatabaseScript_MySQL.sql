@@ -1,0 +1,13 @@
+CREATE DATABASE `{0}` DEFAULT CHARACTER SET {2};
+USE `{0}`;
+CREATE TABLE `system` (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Version varchar(20)) ENGINE={1};
+CREATE TABLE goodsgroups (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Name varchar(255)) ENGINE={1};
+CREATE TABLE goods (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Name varchar(255), Measure1 varchar(50), GroupID int) ENGINE={1};
+CREATE TABLE objects (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Name varchar(255), Name2 varchar(255)) ENGINE={1};
+CREATE TABLE partners (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Company varchar(255)) ENGINE={1};
+CREATE TABLE users (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Name varchar(255)) ENGINE={1};
+CREATE TABLE store (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, ObjectID int, GoodID int, Qtty double) ENGINE={1};
+CREATE TABLE paymenttypes (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Name varchar(255), PaymentMethod int) ENGINE={1};
+CREATE TABLE currencies (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Currency varchar(10), Description varchar(255), ExchangeRate double, Deleted int) ENGINE={1};
+CREATE TABLE vatgroups (ID int NOT NULL AUTO_INCREMENT PRIMARY KEY, Code varchar(10), Name varchar(255), VATValue double) ENGINE={1};
+CREATE TABLE operationtype (ID int NOT NULL PRIMARY KEY, EN varchar(255)) ENGINE={1};
