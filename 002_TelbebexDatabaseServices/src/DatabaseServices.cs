@@ -347,9 +347,8 @@ namespace Telbebex.Database.Services
                             cmd.Transaction = tran;
 
                             path = "Telbebex.Database.Services.SQL.CatalogDatabase.Update";
-                            // Unlike the database upgrade, these branches are else-if, so one call
-                            // moves a catalog at most one step: "1.00" goes to "1.01" here, and
-                            // reaching "1.02" takes another call.
+                            // Each step rewrites the local version so the next if picks it up, so one
+                            // call moves a "1.00" catalog through "1.01" up to "1.02".
                             if (version == "1.00")
                             {
                                 sqlStatement = GetSqlStatementResource(path + ".V1.01.sql");
@@ -357,7 +356,8 @@ namespace Telbebex.Database.Services
                                     throw new Exception(message);
                                 version = "1.01";
                             }
-                            else if (version == "1.01")
+
+                            if (version == "1.01")
                             {
                                 sqlStatement = GetSqlStatementResource(path + ".V1.02.sql");
                                 if (!ExecuteSqlCommand(cmd, sqlStatement, out message))
@@ -528,15 +528,20 @@ namespace Telbebex.Database.Services
 
                        if (version == "1.02.005")
                         {
-                            // Nothing in the chain stamps "1.02.007" after this step; this path
-                            // relies on the update scripts or the stored procedures to write the
-                            // final [System].[Version], and otherwise the next run will compare an
-                            // older value against productVersion again.
                             sqlStatement = GetSqlStatementResource(path + ".V1.02.006.sql");
                             if (!ExecuteSqlCommand(cmd, sqlStatement, out message))
                                 throw new Exception(message);
 
                             version = "1.02.006";
+                        }
+
+                        if (version == "1.02.006")
+                        {
+                            sqlStatement = GetSqlStatementResource(path + ".V1.02.007.sql");
+                            if (!ExecuteSqlCommand(cmd, sqlStatement, out message))
+                                throw new Exception(message);
+
+                            version = "1.02.007";
                         }
 
                         if (!ExecuteBatch("Telbebex.Database.Services.SQL.InvoiceProDatabase.Stored_Procedures", cmd, out message))

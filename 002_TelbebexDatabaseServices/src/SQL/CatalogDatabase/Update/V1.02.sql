@@ -1,0 +1,1 @@
+UPDATE [dbo].[CatalogInfo] SET [CatalogVersion] = N'1.02';

@@ -1,0 +1,1 @@
+UPDATE [dbo].[System] SET [Version] = N'1.00.003';
