@@ -44,6 +44,18 @@ Public Class DatabaseFactoryTests
     End Sub
 
     <Fact>
+    Public Sub SqlServerDatabaseGetsDefaultsInItsLanguageAndTheCountryData()
+        Dim dbInfo As DatabaseInfo = MySqlInfo("Tlb" & Guid.NewGuid().ToString("N"), "Bulgaria")
+        dbInfo.DatabaseType = Database.DatabaseTypes.MSSqlServer
+        dbInfo.Server = "127.0.0.1,14330"
+        Dim db As Database = DatabaseFactory.CreateNewDatabase(dbInfo, False)
+
+        Assert.Equal("В брой", db.ExecuteScalar("SELECT [Name] FROM [PaymentTypes] WHERE [PaymentMethod] = 1"))
+        Assert.Equal(1.95583, db.ExecuteScalar("SELECT [ExchangeRate] FROM [Currencies] WHERE [Currency] = 'EUR'"))
+        Assert.Equal(3, db.ExecuteScalar("SELECT COUNT(*) FROM [VATGroups]"))
+    End Sub
+
+    <Fact>
     Public Sub CountryWithoutDataFileThrows()
         Drop("tlb_test_none")
         Assert.Throws(Of NotImplementedException)(Function() DatabaseFactory.CreateNewDatabase(MySqlInfo("tlb_test_none", "Atlantis"), False))
