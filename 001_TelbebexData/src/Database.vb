@@ -418,14 +418,15 @@ Public Class Database
     End Function
 
     ''' <summary>
-    ''' [Name] is written as `Name` for MySQL, and ? as @p0, @p1... for SQL Server.
+    ''' [Name] is written as `Name` for MySQL, and the ? of a statement with values as @p0, @p1...
+    ''' for SQL Server.
     ''' </summary>
     Private Function CreateCommand(ByVal sql As String, ByVal ParamArray values() As Object) As IDbCommand
         Dim command As IDbCommand = m_connection.CreateCommand()
         Dim index As Integer = 0
         If m_databaseType = DatabaseTypes.MySql Then
             sql = Regex.Replace(sql, "\[(\w+)\]", "`$1`")
-        ElseIf m_databaseType = DatabaseTypes.MSSqlServer Then
+        ElseIf m_databaseType = DatabaseTypes.MSSqlServer AndAlso values.Length > 0 Then
             sql = Regex.Replace(sql, "\?", Function(m) "@p" & Threading.Interlocked.Increment(index) - 1)
         End If
         command.CommandText = sql

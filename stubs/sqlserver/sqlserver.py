@@ -128,7 +128,7 @@ class Session:
             if m.group('objectid') is not None:
                 parts = [p.strip('[]"') for p in m.group('objectid').split('.')]
                 return "(SELECT id FROM %s WHERE name = '%s' COLLATE NOCASE)" % (
-                    sysobjects(schema(parts[0] if len(parts) == 3 else None)), parts[-1])
+                    sysobjects(schema(parts[0] if len(parts) == 3 else None)), parts[-1].replace("'", "''"))
             if m.group('dbo') or m.group('sys2'):
                 prefix = schema(m.group('db'))
                 return sysobjects(prefix) if m.group('sys') or m.group('sys2') else prefix
