@@ -362,6 +362,7 @@ class Handler(socketserver.BaseRequestHandler):
                 if session.current != session.login_database:
                     session.use(session.login_database)
             if kind == 0x12:
+                # SqlClient refuses a server older than 2005 (major 9) here; --major 8 shows only in @@MICROSOFTVERSION.
                 options = [(0, struct.pack('>BBHH', max(ARGS.major, 9), 0, 0, 0)), (1, b'\x02'), (2, b'\x00'), (4, b'\x00')]
                 table, offset, data = b'', 5 * len(options) + 1, b''
                 for token, value in options:
