@@ -60,10 +60,10 @@ def init_database(name):
                       ('master', 'CREATE TABLE IF NOT EXISTS sysdatabases (name TEXT PRIMARY KEY COLLATE NOCASE)')):
         conn = sqlite3.connect(db_file(file))
         conn.execute(sql)
+        if file == 'master':
+            conn.execute('INSERT OR IGNORE INTO sysdatabases (name) VALUES (?)', (name,))
         conn.commit()
-    conn.execute('INSERT OR IGNORE INTO sysdatabases (name) VALUES (?)', (name,))
-    conn.commit()
-    conn.close()
+        conn.close()
 
 
 def sysobjects(schema):
@@ -406,7 +406,8 @@ class Handler(socketserver.BaseRequestHandler):
                     transaction += 1
                     self.send(envchange(8, bytes([8]) + struct.pack('<Q', transaction), b'\x00') + done(DONE, 0))
                 else:
-                    session.conn.execute('COMMIT' if request == 7 else 'ROLLBACK') if session.conn.in_transaction else None
+                    if session.conn.in_transaction:
+                        session.conn.execute('COMMIT' if request == 7 else 'ROLLBACK')
                     self.send(envchange(9 if request == 7 else 10, b'\x00', bytes([8]) + struct.pack('<Q', transaction))
                               + done(DONE, 0))
             elif kind == 0x06:
