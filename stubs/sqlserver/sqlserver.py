@@ -60,10 +60,12 @@ def init_database(name):
                       ('master', 'CREATE TABLE IF NOT EXISTS sysdatabases (name TEXT PRIMARY KEY COLLATE NOCASE)')):
         conn = sqlite3.connect(db_file(file))
         conn.execute(sql)
-        if file == 'master':
-            conn.execute('INSERT OR IGNORE INTO sysdatabases (name) VALUES (?)', (name,))
         conn.commit()
         conn.close()
+    conn = sqlite3.connect(db_file('master'))
+    conn.execute('INSERT OR IGNORE INTO sysdatabases (name) VALUES (?)', (name,))
+    conn.commit()
+    conn.close()
 
 
 def sysobjects(schema):
