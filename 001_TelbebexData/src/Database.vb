@@ -63,6 +63,7 @@ Public Module DatabaseFactory
                 ' Nothing is returned before defaults are inserted, so the caller has to check
                 ' the flag before using the result.
                 If dataBaseAccessIsUsed Then
+                    Dictionary.Culture = oldCulture
                     Return Nothing
                 End If
             Case Database.DatabaseTypes.MySql
