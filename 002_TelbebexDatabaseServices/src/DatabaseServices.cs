@@ -198,7 +198,7 @@ namespace Telbebex.Database.Services
         /// </summary>
         public string GetSqlStatementResource(string path)
         {
-            string rezult = null;
+            string result = null;
             using (var stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(path))
             {
                 if (stream == null)
@@ -207,11 +207,11 @@ namespace Telbebex.Database.Services
                 // not UTF-8, or Cyrillic text in them comes out garbled.
                 using (System.IO.TextReader reader = new System.IO.StreamReader(stream, System.Text.Encoding.GetEncoding(1251)))
                 {
-                    rezult = reader.ReadToEnd();               
+                    result = reader.ReadToEnd();               
                 }
             }
 
-            return rezult;
+            return result;
         }
 
         public string[] GetAllSqlResourceNames()
@@ -410,13 +410,13 @@ namespace Telbebex.Database.Services
             string connectionString = String.Format("Data Source={0};Initial Catalog=TelbebexDatabasesCatalog;user id={1};password={2}", server, user, password);
             message = "";
 
-            CreateDatabaseResult rezult;
+            CreateDatabaseResult result;
 
             using (SqlConnection connection = new SqlConnection(connectionString))
             {
-                rezult = CreateEmptyDatabase(databaseName, companyName, connection, out message);
-                if (rezult != CreateDatabaseResult.Success)
-                    return rezult;
+                result = CreateEmptyDatabase(databaseName, companyName, connection, out message);
+                if (result != CreateDatabaseResult.Success)
+                    return result;
 
                 // The stored procedure runs in the catalog database, so the connection must switch
                 // into the new database before tables are created, or they would land in the
