@@ -175,8 +175,8 @@ namespace Telbebex.Database.Services
 
                         cmd.CommandText = sql;
                         cmd.Parameters.Add("@Version", SqlDbType.NVarChar).Value = productVersion;
-                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = (object)databaseName ?? "";
-                        cmd.Parameters.Add("@Code", SqlDbType.NVarChar).Value = (object)remoteDBCode ?? "";
+                        cmd.Parameters.Add("@Name", SqlDbType.NVarChar).Value = databaseName ?? "";
+                        cmd.Parameters.Add("@Code", SqlDbType.NVarChar).Value = remoteDBCode ?? "";
                         cmd.ExecuteNonQuery();
                     }
                     catch (Exception ex)
@@ -309,7 +309,17 @@ namespace Telbebex.Database.Services
                         // Returns "0" when the catalog database is missing and "1.00" when it
                         // exists without CatalogInfo, so the oldest catalogs, which have no
                         // version table, still feed the upgrade branches below.
-                        cmd.CommandText = "IF NOT EXISTS (\r\n\t                    SELECT name FROM master.dbo.sysdatabases \r\n\t                    WHERE name = N'TelbebexDatabasesCatalog')\r\n                    SELECT '0'\r\n\r\n                    ELSE IF  NOT EXISTS (\r\n                        SELECT * FROM [TelbebexDatabasesCatalog].[dbo].sysobjects \r\n                        WHERE id = OBJECT_ID(N'TelbebexDatabasesCatalog.[dbo].[CatalogInfo]') AND type in (N'U')) \r\n                    SELECT '1.00'\r\n\r\n                    ELSE SELECT CatalogVersion FROM TelbebexDatabasesCatalog.[dbo].[CatalogInfo]";
+                        cmd.CommandText = @"IF NOT EXISTS (
+	                    SELECT name FROM master.dbo.sysdatabases 
+	                    WHERE name = N'TelbebexDatabasesCatalog')
+                    SELECT '0'
+
+                    ELSE IF  NOT EXISTS (
+                        SELECT * FROM [TelbebexDatabasesCatalog].[dbo].sysobjects 
+                        WHERE id = OBJECT_ID(N'TelbebexDatabasesCatalog.[dbo].[CatalogInfo]') AND type in (N'U')) 
+                    SELECT '1.00'
+
+                    ELSE SELECT CatalogVersion FROM TelbebexDatabasesCatalog.[dbo].[CatalogInfo]";
 
                         version = cmd.ExecuteScalar().ToString().Trim();
 
