@@ -23,7 +23,6 @@ Public Module DatabaseFactory
     Public Function CreateNewDatabase(ByVal dbInfo As DatabaseInfo, _
                                       ByVal isRegulation18 As Boolean, _
                                       Optional ByRef dataBaseAccessIsUsed As Boolean = False) As Database
-        Dim defaultDB As Database
         ' Create a new database with default configuration - predefined values.
         Dim db As Database = Nothing
         Dim oldCulture As CultureInfo
@@ -84,8 +83,7 @@ Public Module DatabaseFactory
             Dictionary.Culture = oldCulture
         End If
 
-        defaultDB = db
-        Return defaultDB
+        Return db
     End Function
 
     Private Function CreateAccessDatabase(ByVal dbInfo As DatabaseInfo, _
@@ -103,7 +101,6 @@ Public Module DatabaseFactory
     End Function
 
     Private Function CreateMySQLDatabase(ByVal dbInfo As DatabaseInfo) As Database
-        Dim defaultDB As String = String.Empty
         Dim db As Database = Nothing
         Dim defaultEngine As String = "InnoDB"
 
