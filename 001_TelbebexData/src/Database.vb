@@ -233,7 +233,7 @@ Public Module DatabaseFactory
 
     Private Sub InsertCountryDependantData(ByVal db As Database, ByVal country As String)
         Dim currencies As DataSet
-        Dim literator As DataRow = Nothing
+        Dim row As DataRow = Nothing
         Dim sql As String = String.Empty
 
         ' The resource is named after the country, for example "USA.xml", and must contain
@@ -242,14 +242,14 @@ Public Module DatabaseFactory
 
         sql = "INSERT INTO [currencies] ([Currency], [Description], [ExchangeRate], [Deleted]) " & _
           "VALUES (?, ?, ?, 0)"
-        For Each literator In currencies.Tables("Currencies").Rows
-            db.ExecuteNonQuery(sql, CStr(literator.Item("Currency")), CStr(literator.Item("Description")), CDbl(literator.Item("ExchangeRate")))
+        For Each row In currencies.Tables("Currencies").Rows
+            db.ExecuteNonQuery(sql, CStr(row.Item("Currency")), CStr(row.Item("Description")), CDbl(row.Item("ExchangeRate")))
         Next
 
         sql = "INSERT INTO [vatgroups] ([Code], [Name], [VATValue]) " & _
           "VALUES (?, ?, ?)"
-        For Each literator In currencies.Tables("VATGroups").Rows
-            db.ExecuteNonQuery(sql, CStr(literator.Item("Code")), CStr(literator.Item("Name")), CDbl(literator.Item("VATValue")))
+        For Each row In currencies.Tables("VATGroups").Rows
+            db.ExecuteNonQuery(sql, CStr(row.Item("Code")), CStr(row.Item("Name")), CDbl(row.Item("VATValue")))
         Next
 
         ' The comparison is case-sensitive, so only the exact value "USA" gets these changes.
@@ -425,7 +425,10 @@ Public Class Database
         If m_databaseType = DatabaseTypes.MySql Then
             sql = Regex.Replace(sql, "\[(\w+)\]", "`$1`")
         ElseIf m_databaseType = DatabaseTypes.MSSqlServer AndAlso values.Length > 0 Then
-            sql = Regex.Replace(sql, "\?", Function(m) "@p" & Threading.Interlocked.Increment(index) - 1)
+            sql = Regex.Replace(sql, "\?", Function(m)
+                                               index += 1
+                                               Return "@p" & (index - 1)
+                                           End Function)
         End If
         command.CommandText = sql
         For i As Integer = 0 To values.Length - 1
